@@ -33,8 +33,9 @@ Public Class Form1
             Catch ex As Exception
             End Try
 
-            ' Closing the main form ends the application, since shutdown follows the main form.
-            Me.Close()
+            ' Closing the main form ends the application, since shutdown follows the main form. The
+            ' close is queued until the message loop runs, as the form is still being shown in Load.
+            Me.BeginInvoke(New Action(AddressOf Me.Close))
 
         End If
 
