@@ -9,7 +9,7 @@ Public Class Form1
         If My.Application.CommandLineArgs.Count > 0 Then
 
             Dim InstallFolder = My.Application.CommandLineArgs(0)
-            Dim Product As String = My.Application.CommandLineArgs(1)
+            Dim Product As String = If(My.Application.CommandLineArgs.Count > 1, My.Application.CommandLineArgs(1), "")
             Dim ProductFolder As String = ""
 
             Select Case Product
@@ -25,6 +25,8 @@ Public Class Form1
             ' Components leaves Help and Samples untouched; the error is swallowed.
             Try
 
+                ' A missing or unknown product code deletes nothing.
+                If ProductFolder = "" Then Exit Try
                 DeleteDirectory(InstallFolder & "\" & ProductFolder & "\Components")
                 DeleteDirectory(InstallFolder & "\" & ProductFolder & "\Help 1.0")
                 DeleteDirectory(InstallFolder & "\" & ProductFolder & "\Help 2.0")

@@ -51,6 +51,19 @@ Public Class ProgramTests
         Assert.True(Directory.Exists(otherProduct))
     End Sub
 
+    <Theory>
+    <InlineData("SSNETX")>
+    <InlineData(Nothing)>
+    Public Sub AnUnknownOrMissingProductCodeDeletesNothing(product As String)
+        Dim components = MakeFolder("Components")
+        Dim samples = MakeFolder("Samples")
+
+        Assert.Equal(0, RunToEnd(If(product Is Nothing, {InstallFolder}, {InstallFolder, product})))
+
+        Assert.True(Directory.Exists(components))
+        Assert.True(Directory.Exists(samples))
+    End Sub
+
     <Fact>
     Public Sub WithoutArgumentsStaysOpen()
         Using program = Start()
