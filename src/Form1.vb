@@ -51,9 +51,7 @@ Public Class Form1
 
         If System.IO.Directory.Exists(path) Then
 
-            Dim files As String() = System.IO.Directory.GetFiles(path)
-
-            For Each file As String In files
+            For Each file As String In System.IO.Directory.GetFiles(path)
                 ' The flags ToString gives combined names such as "ReadOnly, Archive", so Contains
                 ' finds the flag. Setting Normal clears every attribute so File.Delete can remove
                 ' the file.
@@ -61,9 +59,7 @@ Public Class Form1
                 System.IO.File.Delete(file)
             Next
 
-            Dim dirs As String() = System.IO.Directory.GetDirectories(path)
-
-            For Each dir As String In dirs
+            For Each dir As String In System.IO.Directory.GetDirectories(path)
                 DeleteDirectory(dir)
             Next
 
